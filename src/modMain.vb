@@ -1,0 +1,8 @@
+Module modMain
+
+    Public Sub Main()
+        ' Unexpected errors are handled without closing the application.
+        UnhandledExceptionManager.KillAppOnException = False
+        UnhandledExceptionManager.[AddHandler](False)
+    End Sub
+End Module
