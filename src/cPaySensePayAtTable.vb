@@ -499,7 +499,7 @@ Public Class cPaySensePayAtTable
                     ' its lines are separated by Chr(5) rather than by fields.
                     bnr = Me.m_objTcpClient.Read(10, 10, vbCr)
                     If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                        objResult.m_szData = bnr.m_szData
+                        objResult.m_szData = bnr.m_szData.Replace(vbCrLf, "")
 
                         ' Each Chr(5)-separated piece becomes one receipt line, empty pieces
                         ' included.
