@@ -95,7 +95,7 @@ Public Class PS_Terminal_Link_RemoteSettleBridge
         Do
             Try
                 m_objClient = m_objListener.AcceptTcpClient()
-            Catch ex As SocketException
+            Catch ex As Exception
                 ' Unsubscribe stopped the listener.
                 Exit Sub
             End Try
