@@ -1,4 +1,5 @@
 Imports System.IO
+Imports PS.Terminal.Link.Bridge.RemoteSettleTerminalService
 Imports Xunit
 
 ''' <summary>
@@ -62,6 +63,8 @@ Public Class TerminalJobTests
     Public Sub ReceiptHoldsTheLockedBillsLines()
         Ask(29101, "Lock|T15/3|5")
         Assert.Equal("Table T15/3|Steak 24.00|Red wine 18.00|Total 42.00|Paid 0.00|Due 42.00", Ask(29101, "Receipt"))
+        ' The reply's line ending stays out of the last line.
+        Assert.Equal("Due 42.00", m_objPayAtTable.GetReceipt(New ReceiptRequest With {.TerminalId = "11111111"}).Lines.Last().Text)
     End Sub
 
     <Fact>
