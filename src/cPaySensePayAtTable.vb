@@ -151,7 +151,8 @@ Public Class cPaySensePayAtTable
                                     szData2 = szData2.Replace(vbCr, "")
                                     arrFields = szData2.Split(FIELD_SEP)
                                     ' Rows with fewer than two fields are skipped, so they add no
-                                    ' station to the list.
+                                    ' station to the list. A row without field 2 keeps bill
+                                    ' position 0.
                                     If (arrFields.Length >= 2) Then
                                         Dim iNDX As Integer
                                         ' The arrays grow by one element per accepted row and stay
@@ -167,7 +168,7 @@ Public Class cPaySensePayAtTable
                                         objStation.m_arrBills(iNDX) = New cBillItem
                                         objStation.m_arrBills(iNDX).m_iType = cUtilities.StringToLong(arrFields(0))
                                         objStation.m_arrBills(iNDX).m_lOffset = cUtilities.StringToLong(arrFields(1))
-                                        objStation.m_arrBills(iNDX).m_iBillPos = cUtilities.StringToLong(arrFields(2))
+                                        If (arrFields.Length > 2) Then objStation.m_arrBills(iNDX).m_iBillPos = cUtilities.StringToLong(arrFields(2))
                                         If (objStation.m_arrStringData Is Nothing) Then
                                             iNDX = 0
                                         Else
