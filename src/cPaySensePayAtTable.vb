@@ -392,6 +392,7 @@ Public Class cPaySensePayAtTable
                 objResult.m_bError = True
                 objResult.m_szError = "Failed To Connect To PosLink"
             End If
+            Me.m_objTcpClient.Close()
             Return objResult
         End Function
 
