@@ -886,8 +886,8 @@ Public Class cPaySensePayAtTable
         m_szAppPath = szAppPath
         objTCP = New cSocket
         m_bRunning = True
-        ' The ping thread is started only once, even if Init is called again.
-        If (m_objThread Is Nothing) Then
+        ' The ping thread is started again only when the one before it has ended.
+        If (m_objThread Is Nothing OrElse Not m_objThread.IsAlive) Then
             m_objThread = New Thread(AddressOf PingTimer)
             m_objThread.Start()
         End If
