@@ -289,10 +289,12 @@ Public Class cLog
     End Sub
 
     Public Shared Sub InitLogFiles()
-        ' Registration happens only while the table is empty.
-        If m_arrLogFiles.Count = 0 Then
-            AddLogFile("PaymentSense", eLogType.ePayScense)
-        End If
+        ' Registration happens only while the table is empty, under the lock that Log holds.
+        SyncLock m_objLock
+            If m_arrLogFiles.Count = 0 Then
+                AddLogFile("PaymentSense", eLogType.ePayScense)
+            End If
+        End SyncLock
     End Sub
 
     Public Sub New()
