@@ -7,14 +7,15 @@ Public Class cWindowsService
 
     ' Advapi32.dll function definitions
     ' All marked as entrypoints.
-    Declare Auto Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManager" (ByVal sMachName As String, ByVal sDbName As String, ByVal iAccess As Integer) As Integer
+    Declare Auto Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManager" (ByVal sMachName As String, ByVal sDbName As String, ByVal iAccess As Integer) As IntPtr
     ''' <summary>
-    ''' Handles are held as Integer, and 0 means the call failed.
+    ''' Handles are held as IntPtr, so they keep all their bits in a 64-bit process, and
+    ''' IntPtr.Zero means the call failed.
     ''' </summary>
-    Declare Auto Function CloseServiceHandle Lib "advapi32.dll" Alias "CloseServiceHandle" (ByVal sHandle As Integer) As Integer
-    Declare Auto Function CreateService Lib "advapi32.dll" Alias "CreateService" (ByVal hSCM As Integer, ByVal sName As String, ByVal sDisplay As String, ByVal iAccess As Integer, ByVal iSvcType As Integer, ByVal iStartType As Integer, ByVal iError As Integer, ByVal sPath As String, ByVal sGroup As String, ByVal iTag As Integer, ByVal sDepends As String, ByVal sUser As String, ByVal sPass As String) As Integer
-    Declare Auto Function OpenService Lib "advapi32.dll" Alias "OpenService" (ByVal hSCManager As Integer, ByVal lpServiceName As String, ByVal dwDesiredAccess As Integer) As Integer
-    Declare Auto Function DeleteService Lib "advapi32.dll" Alias "DeleteService" (ByVal hSvc As Integer) As Boolean
+    Declare Auto Function CloseServiceHandle Lib "advapi32.dll" Alias "CloseServiceHandle" (ByVal sHandle As IntPtr) As Integer
+    Declare Auto Function CreateService Lib "advapi32.dll" Alias "CreateService" (ByVal hSCM As IntPtr, ByVal sName As String, ByVal sDisplay As String, ByVal iAccess As Integer, ByVal iSvcType As Integer, ByVal iStartType As Integer, ByVal iError As Integer, ByVal sPath As String, ByVal sGroup As String, ByVal iTag As IntPtr, ByVal sDepends As String, ByVal sUser As String, ByVal sPass As String) As IntPtr
+    Declare Auto Function OpenService Lib "advapi32.dll" Alias "OpenService" (ByVal hSCManager As IntPtr, ByVal lpServiceName As String, ByVal dwDesiredAccess As Integer) As IntPtr
+    Declare Auto Function DeleteService Lib "advapi32.dll" Alias "DeleteService" (ByVal hSvc As IntPtr) As Boolean
     Declare Auto Function GetLastError Lib "KERNEL32" Alias "GetLastError" () As Integer
 
     ' constants
@@ -100,8 +101,8 @@ Public Class cWindowsService
 
         ' dependency parameter marshalling
         Dim szDepends As String
-        Dim iSCMhandle As Integer
-        Dim iSVChandle As Integer
+        Dim iSCMhandle As IntPtr
+        Dim iSVChandle As IntPtr
         Dim server As String = vbNullString
         Dim db As String = vbNullString
 
@@ -109,7 +110,7 @@ Public Class cWindowsService
         iSCMhandle = OpenSCManager(server, db, SC_MANAGER_ALL_ACCESS)
 
         ' if OpenSCManager returned a handle:
-        If (iSCMhandle = 0) Then
+        If (iSCMhandle = IntPtr.Zero) Then
             ' Opening the manager with all access needs administrator rights. Without them this
             ' returns False.
             Return False
@@ -132,10 +133,10 @@ Public Class cWindowsService
 
         ' The null server and database arguments above select the local machine. A null account
         ' and password run the service as LocalSystem. A null load group means no group.
-        iSVChandle = CreateService(iSCMhandle, ServiceName, DisplayName, SERVICE_ALL_ACCESS, SERVICE_WIN32_OWN_PROCESS, SERVICE_AUTO_START, SERVICE_ERROR_NORMAL, m_szEXELocation, vbNullString, 0, szDepends, vbNullString, vbNullString)
+        iSVChandle = CreateService(iSCMhandle, ServiceName, DisplayName, SERVICE_ALL_ACCESS, SERVICE_WIN32_OWN_PROCESS, SERVICE_AUTO_START, SERVICE_ERROR_NORMAL, m_szEXELocation, vbNullString, IntPtr.Zero, szDepends, vbNullString, vbNullString)
 
         ' if CreateService returned a handle
-        If (iSVChandle = 0) Then
+        If (iSVChandle = IntPtr.Zero) Then
             CloseServiceHandle(iSCMhandle)
             Return False
         End If
@@ -153,8 +154,8 @@ Public Class cWindowsService
     ''' within the wait or could not be opened or deleted.
     ''' </summary>
     Public Function UninstallService() As Boolean
-        Dim iHandle As Integer
-        Dim iHandlesvc As Integer
+        Dim iHandle As IntPtr
+        Dim iHandlesvc As IntPtr
 
         ' Check to see if service is installed, return true if it's not there
         If ServiceInstalled() = False Then
@@ -170,7 +171,7 @@ Public Class cWindowsService
         iHandle = OpenSCManager(vbNullString, vbNullString, SC_MANAGER_ALL_ACCESS)
 
         ' if OpenSCManager returned a handle
-        If (iHandle = 0) Then
+        If (iHandle = IntPtr.Zero) Then
             Return False
         End If
 
@@ -178,7 +179,7 @@ Public Class cWindowsService
 
         ' if OpenService returned a handle
 
-        If (iHandlesvc = 0) Then
+        If (iHandlesvc = IntPtr.Zero) Then
             ' Assume already deleted in some way
             CloseServiceHandle(iHandle)
             Return False
