@@ -45,7 +45,7 @@ Public Class cPaySensePayAtTable
             End Property
         End Class
 
-        Public Class cGetRemoteStationListResut
+        Public Class cGetRemoteStationListResult
             Public m_bError As Boolean
             Public m_szError As String
             Public m_arrBills() As cBillItem
@@ -63,7 +63,7 @@ Public Class cPaySensePayAtTable
         ''' to name the bill being paid.
         ''' </summary>
         Public m_lCurrentTrackingID As Long
-        Public m_lCurentBillPos As Long
+        Public m_lCurrentBillPos As Long
         Public m_lClerkID As Long
 
         ''' <summary>
@@ -109,9 +109,9 @@ Public Class cPaySensePayAtTable
             End Set
         End Property
 
-        Public Function GetRemoteStationList(request As RemoteStationListRequest) As cGetRemoteStationListResut
+        Public Function GetRemoteStationList(request As RemoteStationListRequest) As cGetRemoteStationListResult
             Dim bnr As cSocket.cReadResult
-            Dim objStation As cGetRemoteStationListResut = New cGetRemoteStationListResut
+            Dim objStation As cGetRemoteStationListResult = New cGetRemoteStationListResult
 
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
                 Dim szData As String = "GetRemoteStationList" & FIELD_SEP & request.TerminalId & FIELD_SEP & request.ClerkID
@@ -287,7 +287,7 @@ Public Class cPaySensePayAtTable
             Dim objResult As New cCallResult
 
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
-                If (Me.m_objTcpClient.Send("RemoteStationUnLock" & FIELD_SEP & Me.TerminalID & FIELD_SEP & request.StationID & FIELD_SEP & request.ClerkID & FIELD_SEP & objTerminal.m_lCurrentTrackingID & FIELD_SEP & objTerminal.m_lCurentBillPos & FIELD_SEP & vbCrLf)) Then
+                If (Me.m_objTcpClient.Send("RemoteStationUnLock" & FIELD_SEP & Me.TerminalID & FIELD_SEP & request.StationID & FIELD_SEP & request.ClerkID & FIELD_SEP & objTerminal.m_lCurrentTrackingID & FIELD_SEP & objTerminal.m_lCurrentBillPos & FIELD_SEP & vbCrLf)) Then
                     bnr = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
                     If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
                         objResult.DataString = bnr.m_szData
@@ -415,7 +415,7 @@ Public Class cPaySensePayAtTable
                              outcome.PaymentType & FIELD_SEP &
                              outcome.TransactionType & FIELD_SEP &
                              objTerminal.m_lCurrentTrackingID & FIELD_SEP &
-                             objTerminal.m_lCurentBillPos & FIELD_SEP &
+                             objTerminal.m_lCurrentBillPos & FIELD_SEP &
                              objTerminal.m_lClerkID & FIELD_SEP
                 szPassToPoslink &= Chr(5)
                 ' After the header row comes one SplitOutcome row per split payment, numbered from
@@ -496,7 +496,7 @@ Public Class cPaySensePayAtTable
             Dim objResult As New cGetReceiptResult
             Dim bnr As cSocket.cReadResult
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
-                If (m_objTcpClient.Send("RemoteGetReceipt" & FIELD_SEP & Me.TerminalID & FIELD_SEP & objTerminal.m_lCurrentTrackingID & FIELD_SEP & objTerminal.m_lCurentBillPos & FIELD_SEP & vbCrLf)) Then
+                If (m_objTcpClient.Send("RemoteGetReceipt" & FIELD_SEP & Me.TerminalID & FIELD_SEP & objTerminal.m_lCurrentTrackingID & FIELD_SEP & objTerminal.m_lCurrentBillPos & FIELD_SEP & vbCrLf)) Then
                     ' The receipt reply is read up to a carriage return, not FIELD_SEP, because
                     ' its lines are separated by Chr(5) rather than by fields.
                     bnr = Me.m_objTcpClient.Read(10, 10, vbCr)
@@ -719,7 +719,7 @@ Public Class cPaySensePayAtTable
         cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "RemoteStations requested for ClerkID " & request.ClerkID.ToString)
         Dim objResult As New RemoteStationList
         Dim objTerminal As cTerminalSubscriptions = GetSubscription((request.TerminalId))
-        Dim getCResult As cTerminalSubscriptions.cGetRemoteStationListResut = objTerminal.GetRemoteStationList(request)
+        Dim getCResult As cTerminalSubscriptions.cGetRemoteStationListResult = objTerminal.GetRemoteStationList(request)
         If (getCResult.m_bError) Then
             cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "GetRemoteStationList Error - " & getCResult.m_szError)
         Else
@@ -742,7 +742,7 @@ Public Class cPaySensePayAtTable
         ' tracking ID, bill position and clerk at zero instead of a previous table's values, which
         ' unlock, outcome and receipt requests would otherwise send.
         objTerminal.m_lCurrentTrackingID = 0
-        objTerminal.m_lCurentBillPos = 0
+        objTerminal.m_lCurrentBillPos = 0
         objTerminal.m_lClerkID = 0
         Dim objResult As New RemoteStationBillResponse
 
@@ -761,7 +761,7 @@ Public Class cPaySensePayAtTable
             objResult.Confirmation = Confirmation.OK
             objResult.Currency = resLock.StringValue(3)
             objTerminal.m_lCurrentTrackingID = resLock.LongValue(4)
-            objTerminal.m_lCurentBillPos = resLock.LongValue(5)
+            objTerminal.m_lCurrentBillPos = resLock.LongValue(5)
             objTerminal.m_lClerkID = request.ClerkID
         End If
         Return objResult
