@@ -623,7 +623,7 @@ Public Class cPaySensePayAtTable
     ''' </summary>
     Private Sub PingTimer()
         While (m_bRunning)
-            Dim bRes As Boolean = PingBridge()
+            PingBridge()
             Thread.Sleep(100)
         End While
     End Sub
@@ -718,7 +718,7 @@ Public Class cPaySensePayAtTable
     Public Overrides Function GetRemoteStationList(request As RemoteStationListRequest) As RemoteStationList
         cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "RemoteStations requested for ClerkID " & request.ClerkID.ToString)
         Dim objResult As New RemoteStationList
-        Dim objTerminal As cTerminalSubscriptions = GetSubscription((request.TerminalId))
+        Dim objTerminal As cTerminalSubscriptions = GetSubscription(request.TerminalId)
         Dim getCResult As cTerminalSubscriptions.cGetRemoteStationListResult = objTerminal.GetRemoteStationList(request)
         If (getCResult.m_bError) Then
             cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "GetRemoteStationList Error - " & getCResult.m_szError)
@@ -736,7 +736,7 @@ Public Class cPaySensePayAtTable
     Public Overrides Function RemoteStationLock(request As RemoteStationLockRequest) As RemoteStationBillResponse
         cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "Locked Station " & request.StationID.ToString)
         RaiseEvent Status(Me, "Locked TID: " & request.TerminalId & " Table: " & request.StationID)
-        Dim objTerminal As cTerminalSubscriptions = GetSubscription((request.TerminalId))
+        Dim objTerminal As cTerminalSubscriptions = GetSubscription(request.TerminalId)
         Dim resLock As cTerminalSubscriptions.cCallResult = objTerminal.RemoteStationLock(request, objTerminal)
         ' The bill context is cleared before the reply is checked. A failed lock then leaves
         ' tracking ID, bill position and clerk at zero instead of a previous table's values, which
@@ -772,7 +772,7 @@ Public Class cPaySensePayAtTable
     ''' </summary>
     Public Overrides Sub RemoteStationUnLock(request As RemoteStationLockRequest)
         RaiseEvent Status(Me, "Unlocked TID: " & request.TerminalId & " Table: " & request.StationID)
-        Dim objTerminal As cTerminalSubscriptions = GetSubscription((request.TerminalId))
+        Dim objTerminal As cTerminalSubscriptions = GetSubscription(request.TerminalId)
         Dim res As cTerminalSubscriptions.cCallResult = objTerminal.RemoteStationUnLock(request, objTerminal)
         If (res.m_bError) Then
             cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "RemoteStationUnLock Error - " & res.m_szError)
@@ -785,7 +785,6 @@ Public Class cPaySensePayAtTable
         Dim objTerminal As cTerminalSubscriptions = GetSubscription(request.TerminalId)
         Dim rRes As cTerminalSubscriptions.cGetReceiptResult = objTerminal.GetReceipt(objTerminal)
         Dim objLines As New List(Of LineItem)
-        Dim bndNR() As TextFormat = {TextFormat.Left}
         Dim objResult As New Receipt
         Dim iNDX As Integer = 0
 
@@ -820,7 +819,7 @@ Public Class cPaySensePayAtTable
     ''' </summary>
     Public Overrides Sub RemoteStationOutcome(ByVal outcome As TransactionFinalize)
         cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "RemoteStationOutcome requested")
-        Dim objTerminal As cTerminalSubscriptions = GetSubscription((outcome.TerminalId))
+        Dim objTerminal As cTerminalSubscriptions = GetSubscription(outcome.TerminalId)
         Dim res As cTerminalSubscriptions.cCallResult = objTerminal.RemoteStationOutcome(m_szAppPath, outcome, objTerminal)
         If (res.m_bError) Then
             cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "RemoteStationOutcome Error - " & res.m_szError)

@@ -19,10 +19,6 @@ Namespace RemoteSettleTerminalService
         NotOK
     End Enum
 
-    Public Enum TextFormat
-        Left
-    End Enum
-
     Public Enum ContentType
         Text
     End Enum
