@@ -110,15 +110,15 @@ Public Class cPaySensePayAtTable
         End Property
 
         Public Function GetRemoteStationList(request As RemoteStationListRequest) As cGetRemoteStationListResult
-            Dim bnr As cSocket.cReadResult
+            Dim objReadResult As cSocket.cReadResult
             Dim objStation As cGetRemoteStationListResult = New cGetRemoteStationListResult
 
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
                 Dim szData As String = "GetRemoteStationList" & FIELD_SEP & request.TerminalId & FIELD_SEP & request.ClerkID
                 If (Me.m_objTcpClient.Send(szData & vbCrLf)) Then
-                    bnr = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
-                    If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                        objStation.m_szData = bnr.m_szData
+                    objReadResult = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
+                    If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                        objStation.m_szData = objReadResult.m_szData
                         ' The line ending is removed before the rows are split, so the last row
                         ' does not carry it into its final field.
                         objStation.m_szData = objStation.m_szData.Replace(vbCrLf, "")
@@ -131,25 +131,25 @@ Public Class cPaySensePayAtTable
                             Dim szFromPoslink As String = arrRows(0)
                             Dim arrFields() As String = szFromPoslink.Split(FIELD_SEP)
                             For i As Integer = 0 To arrFields.Length - 1
-                                Dim szData2 As String = arrFields(i)
-                                If (szData2 IsNot Nothing) Then
+                                Dim szField As String = arrFields(i)
+                                If (szField IsNot Nothing) Then
                                     Select Case i
                                         ' Any value other than "1" in field 0 counts as success.
                                         ' The error text in field 1 is kept only when field 0
                                         ' reports an error.
-                                        Case 0 : If (szData2 = "1") Then objStation.m_bError = True Else objStation.m_bError = False
-                                        Case 1 : If (objStation.m_bError) Then objStation.m_szError = szData2
+                                        Case 0 : If (szField = "1") Then objStation.m_bError = True Else objStation.m_bError = False
+                                        Case 1 : If (objStation.m_bError) Then objStation.m_szError = szField
                                     End Select
                                 End If
                             Next
 
                             For i As Integer = 0 To arrRows.Length - 1
                                 If (i > 0) Then
-                                    Dim szData2 As String = arrRows(i)
-                                    szData2 = szData2.Replace(Chr(5), "")
-                                    szData2 = szData2.Replace(vbLf, "")
-                                    szData2 = szData2.Replace(vbCr, "")
-                                    arrFields = szData2.Split(FIELD_SEP)
+                                    Dim szRow As String = arrRows(i)
+                                    szRow = szRow.Replace(Chr(5), "")
+                                    szRow = szRow.Replace(vbLf, "")
+                                    szRow = szRow.Replace(vbCr, "")
+                                    arrFields = szRow.Split(FIELD_SEP)
                                     ' Rows with fewer than two fields are skipped, so they add no
                                     ' station to the list. A row without field 2 keeps bill
                                     ' position 0.
@@ -185,7 +185,7 @@ Public Class cPaySensePayAtTable
                         End If
                     Else
                         objStation.m_bError = True
-                        objStation.m_szError = "Failed To Get Data Error: " & bnr.m_eErrorCode
+                        objStation.m_szError = "Failed To Get Data Error: " & objReadResult.m_eErrorCode
                     End If
                 Else
                     objStation.m_bError = True
@@ -283,14 +283,14 @@ Public Class cPaySensePayAtTable
 
         Public Function RemoteStationUnLock(request As RemoteStationLockRequest,
                                             objTerminal As cTerminalSubscriptions) As cCallResult
-            Dim bnr As cSocket.cReadResult
+            Dim objReadResult As cSocket.cReadResult
             Dim objResult As New cCallResult
 
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
                 If (Me.m_objTcpClient.Send("RemoteStationUnLock" & FIELD_SEP & Me.TerminalID & FIELD_SEP & request.StationID & FIELD_SEP & request.ClerkID & FIELD_SEP & objTerminal.m_lCurrentTrackingID & FIELD_SEP & objTerminal.m_lCurrentBillPos & FIELD_SEP & vbCrLf)) Then
-                    bnr = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
-                    If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                        objResult.DataString = bnr.m_szData
+                    objReadResult = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
+                    If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                        objResult.DataString = objReadResult.m_szData
                         Dim arrFields As String() = objResult.DataString.Split(FIELD_SEP)
                         For i As Integer = 0 To arrFields.Length - 1
                             Dim szData As String = arrFields(i)
@@ -305,7 +305,7 @@ Public Class cPaySensePayAtTable
                         Next
                     Else
                         objResult.m_bError = True
-                        objResult.m_szError = "Failed To Get Data Error: " & bnr.m_eErrorCode
+                        objResult.m_szError = "Failed To Get Data Error: " & objReadResult.m_eErrorCode
                     End If
                 Else
                     objResult.m_bError = True
@@ -329,8 +329,8 @@ Public Class cPaySensePayAtTable
             If (objTcpClient.Connect(szIP, 10001, 10)) Then
                 If (objTcpClient.Send(szData & vbLf)) Then
                     If (bWait) Then
-                        Dim bnr As cSocket.cReadResult = objTcpClient.Read(20, 10, FIELD_SEP)
-                        If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                        Dim objReadResult As cSocket.cReadResult = objTcpClient.Read(20, 10, FIELD_SEP)
+                        If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
                             bReturn = True
                         End If
                     Else
@@ -343,7 +343,7 @@ Public Class cPaySensePayAtTable
         End Function
 
         Public Function RemoteStationEOD(ByVal eodReport As RemoteSettleTerminalService.EODReport) As cCallResult
-            Dim bnr As cSocket.cReadResult
+            Dim objReadResult As cSocket.cReadResult
             Dim objResult As New cCallResult
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
                 Dim szData As String = String.Empty
@@ -367,9 +367,9 @@ Public Class cPaySensePayAtTable
                     szData &= szLine
                 Next
                 If (m_objTcpClient.Send(szData & vbCrLf)) Then
-                    bnr = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
-                    If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                        objResult.DataString = bnr.m_szData
+                    objReadResult = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
+                    If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                        objResult.DataString = objReadResult.m_szData
                         Dim arrFields As String() = objResult.DataString.Split(FIELD_SEP)
                         For i As Integer = 0 To arrFields.Length - 1
                             Dim szResultData As String = arrFields(i)
@@ -382,7 +382,7 @@ Public Class cPaySensePayAtTable
                         Next
                     Else
                         objResult.m_bError = True
-                        objResult.m_szError = "Failed To Get Data Error: " & bnr.m_eErrorCode
+                        objResult.m_szError = "Failed To Get Data Error: " & objReadResult.m_eErrorCode
                     End If
                 Else
                     objResult.m_bError = True
@@ -397,7 +397,7 @@ Public Class cPaySensePayAtTable
         End Function
 
         Public Function RemoteStationOutcome(ByVal szAppPath As String, ByVal outcome As TransactionFinalize, ByVal objTerminal As cTerminalSubscriptions) As cCallResult
-            Dim bnr As cSocket.cReadResult
+            Dim objReadResult As cSocket.cReadResult
             Dim objResult As New cCallResult
             Dim szPassToPoslink As String = String.Empty
             cLog.Log(szAppPath, cLog.eLogType.ePayScense, "In Got RemoteStationOutcome")
@@ -449,9 +449,9 @@ Public Class cPaySensePayAtTable
                     szPassToPoslink &= Chr(5)
                 End If
                 If (m_objTcpClient.Send(szPassToPoslink & vbCrLf)) Then
-                    bnr = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
-                    If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                        objResult.DataString = bnr.m_szData
+                    objReadResult = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
+                    If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                        objResult.DataString = objReadResult.m_szData
                         Dim arrFields As String() = objResult.DataString.Split(FIELD_SEP)
                         For i As Integer = 0 To arrFields.Length - 1
                             Dim szData As String = arrFields(i)
@@ -464,7 +464,7 @@ Public Class cPaySensePayAtTable
                         Next
                     Else
                         objResult.m_bError = True
-                        objResult.m_szError = "Failed To Get Data Error: " & bnr.m_eErrorCode
+                        objResult.m_szError = "Failed To Get Data Error: " & objReadResult.m_eErrorCode
                     End If
                 Else
                     objResult.m_bError = True
@@ -494,21 +494,21 @@ Public Class cPaySensePayAtTable
 
         Public Function GetReceipt(ByVal objTerminal As cTerminalSubscriptions) As cGetReceiptResult
             Dim objResult As New cGetReceiptResult
-            Dim bnr As cSocket.cReadResult
+            Dim objReadResult As cSocket.cReadResult
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
                 If (m_objTcpClient.Send("RemoteGetReceipt" & FIELD_SEP & Me.TerminalID & FIELD_SEP & objTerminal.m_lCurrentTrackingID & FIELD_SEP & objTerminal.m_lCurrentBillPos & FIELD_SEP & vbCrLf)) Then
                     ' The receipt reply is read up to a carriage return, not FIELD_SEP, because
                     ' its lines are separated by Chr(5) rather than by fields.
-                    bnr = Me.m_objTcpClient.Read(10, 10, vbCr)
-                    If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                        objResult.m_szData = bnr.m_szData.Replace(vbCrLf, "")
+                    objReadResult = Me.m_objTcpClient.Read(10, 10, vbCr)
+                    If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                        objResult.m_szData = objReadResult.m_szData.Replace(vbCrLf, "")
 
                         ' Each Chr(5)-separated piece becomes one receipt line, empty pieces
                         ' included.
                         objResult.m_arrLines = objResult.m_szData.Split(Chr(5))
                     Else
                         objResult.m_bError = True
-                        objResult.m_szError = "Failed To Get Data Error: " & bnr.m_eErrorCode
+                        objResult.m_szError = "Failed To Get Data Error: " & objReadResult.m_eErrorCode
                     End If
                 Else
                     objResult.m_bError = True
@@ -524,14 +524,14 @@ Public Class cPaySensePayAtTable
 
         Public Function RemoteStationLock(request As RemoteStationLockRequest,
                                           objTerminal As cTerminalSubscriptions) As cCallResult
-            Dim bnr As cSocket.cReadResult
+            Dim objReadResult As cSocket.cReadResult
             Dim objResult As New cCallResult
 
             If (m_objTcpClient.Connect(Me.PoslinkIP, 29000, 10)) Then
                 If (Me.m_objTcpClient.Send("RemoteStationLock" & FIELD_SEP & Me.TerminalID & FIELD_SEP & request.StationID & FIELD_SEP & request.ClerkID & FIELD_SEP & vbCrLf)) Then
-                    bnr = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
-                    If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                        objResult.DataString = bnr.m_szData
+                    objReadResult = Me.m_objTcpClient.Read(10, 10, FIELD_SEP)
+                    If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                        objResult.DataString = objReadResult.m_szData
                         Dim arrFields As String() = objResult.DataString.Split(FIELD_SEP)
                         For i As Integer = 0 To arrFields.Length - 1
                             Dim szData As String = arrFields(i)
@@ -544,7 +544,7 @@ Public Class cPaySensePayAtTable
                         Next
                     Else
                         objResult.m_bError = True
-                        objResult.m_szError = "Failed To Get Data Error: " & bnr.m_eErrorCode
+                        objResult.m_szError = "Failed To Get Data Error: " & objReadResult.m_eErrorCode
                     End If
                 Else
                     objResult.m_bError = True
@@ -719,11 +719,11 @@ Public Class cPaySensePayAtTable
         cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "RemoteStations requested for ClerkID " & request.ClerkID.ToString)
         Dim objResult As New RemoteStationList
         Dim objTerminal As cTerminalSubscriptions = GetSubscription(request.TerminalId)
-        Dim getCResult As cTerminalSubscriptions.cGetRemoteStationListResult = objTerminal.GetRemoteStationList(request)
-        If (getCResult.m_bError) Then
-            cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "GetRemoteStationList Error - " & getCResult.m_szError)
+        Dim resList As cTerminalSubscriptions.cGetRemoteStationListResult = objTerminal.GetRemoteStationList(request)
+        If (resList.m_bError) Then
+            cLog.Log(m_szAppPath, cLog.eLogType.ePayScense, "GetRemoteStationList Error - " & resList.m_szError)
         Else
-            objResult.Stations = getCResult.m_arrStringData
+            objResult.Stations = resList.m_arrStringData
         End If
         ' The bridge is never given Nothing. A failed request is logged and reported as an empty
         ' station list.
@@ -871,7 +871,7 @@ Public Class cPaySensePayAtTable
 
     Public Sub Init(ByVal szAppPath As String)
         Dim szSend As String
-        Dim bnr As cSocket.cReadResult
+        Dim objReadResult As cSocket.cReadResult
         Dim objTCP As cSocket
         Dim sXMLData As String
         Dim arrRows() As String
@@ -896,9 +896,9 @@ Public Class cPaySensePayAtTable
         If (objTCP.Connect("127.0.0.1", 29000, 10)) Then
             szSend = "AppBoot" & Chr(4)
             If (objTCP.Send(szSend & vbCrLf)) Then
-                bnr = objTCP.Read(10, 10, Chr(4))
-                If (bnr.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                    sXMLData = bnr.m_szData
+                objReadResult = objTCP.Read(10, 10, Chr(4))
+                If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
+                    sXMLData = objReadResult.m_szData
                     arrRows = sXMLData.Split(Chr(5))
                     For Each szRow As String In arrRows
                         If (szRow IsNot Nothing) Then
