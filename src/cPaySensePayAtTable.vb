@@ -873,7 +873,6 @@ Public Class cPaySensePayAtTable
         Dim szSend As String
         Dim objReadResult As cSocket.cReadResult
         Dim objTCP As cSocket
-        Dim sXMLData As String
         Dim arrRows() As String
         Dim arrFields() As String
         Dim szPOSLINKIP As String
@@ -898,8 +897,7 @@ Public Class cPaySensePayAtTable
             If (objTCP.Send(szSend & vbCrLf)) Then
                 objReadResult = objTCP.Read(10, 10, Chr(4))
                 If (objReadResult.m_eErrorCode = cSocket.eErrorCodes.eNoError) Then
-                    sXMLData = objReadResult.m_szData
-                    arrRows = sXMLData.Split(Chr(5))
+                    arrRows = objReadResult.m_szData.Split(Chr(5))
                     For Each szRow As String In arrRows
                         If (szRow IsNot Nothing) Then
                             arrFields = szRow.Split(Chr(4))
