@@ -455,12 +455,9 @@ Public Class cWindowsService
     Public Function WaitForStart() As Boolean
 
         Dim bTimedOut As Boolean
-        Dim iWaitCtr As Integer
         Dim oSVC As ServiceProcess.ServiceController
-        Dim szTmp As String
         Dim dTime As Date
 
-        iWaitCtr = 0
         bTimedOut = False
         oSVC = Nothing
 
@@ -482,8 +479,6 @@ Public Class cWindowsService
             Catch e As Exception
                 bFailed = True
             End Try
-
-            szTmp = String.Empty
 
             If bFailed = False Then
 
