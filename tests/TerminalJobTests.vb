@@ -48,16 +48,19 @@ Public Class TerminalJobTests
         m_objPosLink.Dispose()
         Dim objListener As New TcpListener(IPAddress.Loopback, 29000)
         objListener.Start()
-        Dim objPosLink As Task = Task.Run(Sub()
-                                              Using objPeer As TcpClient = objListener.AcceptTcpClient()
-                                                  Dim szRequest As String = New StreamReader(objPeer.GetStream()).ReadLine()
-                                                  Dim szReply As String = "0" & Chr(4) & Chr(5) & "1" & Chr(4) & "7" & Chr(5) & "2" & Chr(4) & "15" & Chr(4) & "3" & Chr(4) & vbCrLf
-                                                  objPeer.GetStream().Write(Text.Encoding.ASCII.GetBytes(szReply), 0, szReply.Length)
-                                              End Using
-                                          End Sub)
-        Assert.Equal("C7|T15/3", Ask(29101, "StationList|5"))
-        objPosLink.Wait()
-        objListener.Stop()
+        Try
+            Dim objPosLink As Task = Task.Run(Sub()
+                                                  Using objPeer As TcpClient = objListener.AcceptTcpClient()
+                                                      Call New StreamReader(objPeer.GetStream()).ReadLine()
+                                                      Dim szReply As String = "0" & Chr(4) & Chr(5) & "1" & Chr(4) & "7" & Chr(5) & "2" & Chr(4) & "15" & Chr(4) & "3" & Chr(4) & vbCrLf
+                                                      objPeer.GetStream().Write(Text.Encoding.ASCII.GetBytes(szReply), 0, szReply.Length)
+                                                  End Using
+                                              End Sub)
+            Assert.Equal("C7|T15/3", Ask(29101, "StationList|5"))
+            objPosLink.Wait()
+        Finally
+            objListener.Stop()
+        End Try
     End Sub
 
     <Fact>
